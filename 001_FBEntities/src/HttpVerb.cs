@@ -1,0 +1,16 @@
+using Newtonsoft.Json.Linq;
+using FBEntities.FBObjects;
+using XDAFacebook;
+
+namespace FBEntities
+{
+	/// <summary>
+	/// Request methods the library names for calls to the service.
+	/// </summary>
+	public enum HttpVerb
+	{
+		GET,
+		POST,
+		DELETE
+	}
+}
