@@ -1,6 +1,5 @@
 using Newtonsoft.Json.Linq;
 using FBEntities.FBObjects;
-using XDAFacebook;
 
 namespace FBEntities
 {

@@ -7,6 +7,7 @@ using System.Text;
 using System.Xml.Linq;
 using System.Drawing;
 using System.Drawing.Imaging;
+using System.Web;
 using ZalveLor;
 using XFControls;
 
