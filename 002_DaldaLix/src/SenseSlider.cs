@@ -586,7 +586,7 @@ namespace DaldaLix
 
 				// The thumb is drawn with a mask pair. The buffer is black outside the rounded
 				// shape, and the mask is white outside and black inside.
-				sliderSelectorBuffer = new Bitmap(fIconWidth + fIconSpacing, Height, System.Drawing.Imaging.PixelFormat.Format16bppRgb565);
+				sliderSelectorBuffer = new Bitmap(fIconWidth + fIconSpacing, Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb);
 
 				recreateSelector = false;
 				sliderSelectorG = System.Drawing.Graphics.FromImage(sliderSelectorBuffer);
@@ -611,7 +611,7 @@ namespace DaldaLix
 				Win32Helper.FillRoundedRectangle(sliderSelectorG, borderPen, fDarkSliderColor, new Rectangle(x, 0, fIconWidth + fIconSpacing, Height + roundCornerHeight), new Size(roundCornerWidth, roundCornerHeight));
 
 				// 透過用のBMPを縁部分だけに近い状態でつくる。
-				sliderSelectorMaskBuffer = new Bitmap(SliderWidth, Height, System.Drawing.Imaging.PixelFormat.Format16bppRgb565);
+				sliderSelectorMaskBuffer = new Bitmap(SliderWidth, Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb);
 				sliderSelectorMaskG = System.Drawing.Graphics.FromImage(sliderSelectorMaskBuffer);
 
 				using(SolidBrush whiteBrush = new SolidBrush(Color.White))
@@ -650,9 +650,9 @@ namespace DaldaLix
 			if(fThumbImage == null)
 			{
 				// 透明塗り
-				Win32Helper.BitBlt(target, x, y, SliderWidth, Height, sliderSelectorMaskHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCAND);
+				Win32Helper.BitBlt(target, x, y, SliderWidth, Height, sliderSelectorMaskHdc, 0, 0, Win32Helper.SRCAND);
 				// 本描画
-				Win32Helper.BitBlt(target, x, y, SliderWidth, Height, sliderSelectorHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCPAINT);
+				Win32Helper.BitBlt(target, x, y, SliderWidth, Height, sliderSelectorHdc, 0, 0, Win32Helper.SRCPAINT);
 			}
 			//つまみ画像がある場合
 			else
@@ -697,7 +697,7 @@ namespace DaldaLix
 				}
 				if(offScreenBitmap != null)
 					offScreenBitmap.Dispose();
-				offScreenBitmap = new Bitmap(ClientRectangle.Width, ClientRectangle.Height, System.Drawing.Imaging.PixelFormat.Format16bppRgb565);
+				offScreenBitmap = new Bitmap(ClientRectangle.Width, ClientRectangle.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb);
 				offscreenG = System.Drawing.Graphics.FromImage(offScreenBitmap);
 				offscreenHdc = offscreenG.GetHdc();
 			}
@@ -719,7 +719,7 @@ namespace DaldaLix
 				}
 				if(barBuffer != null)
 					barBuffer.Dispose();
-				barBuffer = new Bitmap(iconBarWidth, ClientRectangle.Height - topSpacing, System.Drawing.Imaging.PixelFormat.Format16bppRgb565);
+				barBuffer = new Bitmap(iconBarWidth, ClientRectangle.Height - topSpacing, System.Drawing.Imaging.PixelFormat.Format32bppRgb);
 				barG = System.Drawing.Graphics.FromImage(barBuffer);
 				
 				// スライダー描画
@@ -760,7 +760,7 @@ namespace DaldaLix
 				iconBarOffset = currentSliderPos * maxIconBarOffset / maxSliderPos;
 
 			//アイコンバーを貼付
-			Win32Helper.BitBlt(offscreenHdc, 0, paintY, Width, Height - topSpacing, barHdc, iconBarOffset, 0, Win32Helper.TernaryRasterOperations.SRCCOPY);
+			Win32Helper.BitBlt(offscreenHdc, 0, paintY, Width, Height - topSpacing, barHdc, iconBarOffset, 0, Win32Helper.SRCCOPY);
 
 			// カーソルを書くどりょー
 			// アイコン生成なら
@@ -772,7 +772,7 @@ namespace DaldaLix
 			//透過でなければ
 			if(!transparentBackground)
 			 	//オフスクリーンバッファを本チャン
-				 Win32Helper.BitBlt(gg, x, y, offScreenBitmap.Width, offScreenBitmap.Height, offscreenHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCCOPY);
+				 Win32Helper.BitBlt(gg, x, y, offScreenBitmap.Width, offScreenBitmap.Height, offscreenHdc, 0, 0, Win32Helper.SRCCOPY);
 
 			g.ReleaseHdc(gg);
 

@@ -103,7 +103,7 @@ namespace DaldaLix
                 // Draw parent's background to bgBmp
                 IntPtr pHdc = e.Graphics.GetHdc();
 
-                Win32Helper.BitBlt(bgHdc, 0, 0, this.Width, this.Height, pHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCCOPY);
+                Win32Helper.BitBlt(bgHdc, 0, 0, this.Width, this.Height, pHdc, 0, 0, Win32Helper.SRCCOPY);
                 e.Graphics.ReleaseHdc(pHdc);
 
                 // Apply alpha black to bgBmp
@@ -127,7 +127,7 @@ namespace DaldaLix
                     // earlier frames.
                     Win32Helper.BitBlt(blackHdc, 0, 0,
                         this.Width, this.Height, IntPtr.Zero, 0, 0,
-                        Win32Helper.TernaryRasterOperations.BLACKNESS);
+                        Win32Helper.BLACKNESS);
 
                     // Blends black over the backdrop at fAlpha: 0 leaves it untouched (and is
                     // skipped), 255 makes it fully black, 128 roughly halves brightness.
@@ -166,14 +166,14 @@ namespace DaldaLix
                     // The buffer first receives the darkened backdrop, then the HDC is released so
                     // base.OnPaint can draw children and handlers over it through bufferG.
                     bufferHdc = bufferG.GetHdc();
-                    Win32Helper.BitBlt(bufferHdc, 0, 0, this.Width, this.Height, bgHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCCOPY);
+                    Win32Helper.BitBlt(bufferHdc, 0, 0, this.Width, this.Height, bgHdc, 0, 0, Win32Helper.SRCCOPY);
                     bufferG.ReleaseHdc(bufferHdc);
                     // The Graphics passed here is the off-screen buffer, so handlers draw over the
                     // tinted backdrop rather than onto the screen directly.
                     base.OnPaint(new PaintEventArgs(bufferG, e.ClipRectangle));
                     bufferHdc = bufferG.GetHdc();
                     IntPtr eHdc = e.Graphics.GetHdc();
-                    Win32Helper.BitBlt(eHdc, 0, 0, this.Width, this.Height, bufferHdc, 0, 0, Win32Helper.TernaryRasterOperations.SRCCOPY);
+                    Win32Helper.BitBlt(eHdc, 0, 0, this.Width, this.Height, bufferHdc, 0, 0, Win32Helper.SRCCOPY);
                     bufferG.ReleaseHdc(bufferHdc);
                     e.Graphics.ReleaseHdc(eHdc);
                 }
