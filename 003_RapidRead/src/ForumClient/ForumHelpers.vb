@@ -22,8 +22,8 @@ Namespace ForumClient
 
     Module ForumHelpers
 
-        Friend ResourcesDirectory As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.Substring(0, System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.LastIndexOf(NativeHelpers.DecodeBase64("XAA="))) + NativeHelpers.DecodeBase64("XABSAGUAcwBvAHUAcgBjAGUAcwBcAA==")
-        Friend RootDirectory As String = System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.Substring(0, System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase.LastIndexOf(NativeHelpers.DecodeBase64("XAA="))) + NativeHelpers.DecodeBase64("")
+        Friend ResourcesDirectory As String = System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf(IO.Path.DirectorySeparatorChar)) + NativeHelpers.DecodeBase64("XABSAGUAcwBvAHUAcgBjAGUAcwBcAA==")
+        Friend RootDirectory As String = System.Reflection.Assembly.GetExecutingAssembly().Location.Substring(0, System.Reflection.Assembly.GetExecutingAssembly().Location.LastIndexOf(IO.Path.DirectorySeparatorChar)) + NativeHelpers.DecodeBase64("")
 
         Friend PrimaryImage As Microsoft.Drawing.IImage = StedySoft.SenseSDK.DrawingCE.SenseAPIs.SenseImage.LoadIImageFromFile(ResourcesDirectory + (If(StedySoft.SenseSDK.DrawingCE.Resolution.ScreenIsVGA, NativeHelpers.DecodeBase64(""), NativeHelpers.DecodeBase64(""))) + NativeHelpers.DecodeBase64(""))
         Friend SecondaryImage As Microsoft.Drawing.IImage = StedySoft.SenseSDK.DrawingCE.SenseAPIs.SenseImage.LoadIImageFromFile(ResourcesDirectory + (If(StedySoft.SenseSDK.DrawingCE.Resolution.ScreenIsVGA, NativeHelpers.DecodeBase64(""), NativeHelpers.DecodeBase64(""))) + NativeHelpers.DecodeBase64(""))

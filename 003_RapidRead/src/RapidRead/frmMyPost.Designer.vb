@@ -33,16 +33,16 @@ Partial Public Class frmMyPost
         '
         'MenuItem1
         '
-        Me.MenuItem1.Text = b.m("UwBlAG4AZAA=")
+        Me.MenuItem1.Text = NativeHelpers.DecodeBase64("UwBlAG4AZAA=")
         '
         'MenuItem2
         '
         Me.MenuItem2.MenuItems.Add(Me.MenuItem4)
-        Me.MenuItem2.Text = b.m("TQBlAG4AdQA=")
+        Me.MenuItem2.Text = NativeHelpers.DecodeBase64("TQBlAG4AdQA=")
         '
         'MenuItem4
         '
-        Me.MenuItem4.Text = b.m("RQB4AGkAdAA=")
+        Me.MenuItem4.Text = NativeHelpers.DecodeBase64("RQB4AGkAdAA=")
         '
         'ContextMenu1
         '
@@ -50,7 +50,7 @@ Partial Public Class frmMyPost
         '
         'MenuItem3
         '
-        Me.MenuItem3.Text = b.m("UwBoAG8AdwAgAFAAaQBjAHMAIABuACcAIABMAGkAbgBrAHMA")
+        Me.MenuItem3.Text = NativeHelpers.DecodeBase64("UwBoAG8AdwAgAFAAaQBjAHMAIABuACcAIABMAGkAbgBrAHMA")
         '
         'frmMyPost
         '
@@ -61,8 +61,8 @@ Partial Public Class frmMyPost
         Me.Location = New System.Drawing.Point(0, 0)
         Me.Menu = Me.mainMenu1
         Me.MinimizeBox = False
-        Me.Name = b.m("ZgByAG0ATQB5AFAAbwBzAHQA")
-        Me.Text = b.m("UABvAHMAdAAgAE0AZQBzAHMAYQBnAGUA")
+        Me.Name = NativeHelpers.DecodeBase64("ZgByAG0ATQB5AFAAbwBzAHQA")
+        Me.Text = NativeHelpers.DecodeBase64("UABvAHMAdAAgAE0AZQBzAHMAYQBnAGUA")
         Me.WindowState = System.Windows.Forms.FormWindowState.Maximized
         Me.ResumeLayout(False)
 

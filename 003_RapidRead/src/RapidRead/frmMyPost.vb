@@ -80,9 +80,9 @@ Public Class frmMyPost
 
 #End Region
 
-    Dim checkboxItem As New SensePanelCheckboxItem(b.m("YwBoAGsASQBuAGMAbAB1AGQAZQBRAHUAbwB0AGUA"))
-    Dim textboxItem As New SensePanelTextboxItem(b.m("dAB4AHQAUgBlAHAAbAB5AA=="))
-    Dim dividerItem As New SensePanelDividerItem(b.m("SABlAGEAZABlAHIA"), b.m(""))
+    Dim checkboxItem As New SensePanelCheckboxItem(NativeHelpers.DecodeBase64("YwBoAGsASQBuAGMAbAB1AGQAZQBRAHUAbwB0AGUA"))
+    Dim textboxItem As New SensePanelTextboxItem(NativeHelpers.DecodeBase64("dAB4AHQAUgBlAHAAbAB5AA=="))
+    Dim dividerItem As New SensePanelDividerItem(NativeHelpers.DecodeBase64("SABlAGEAZABlAHIA"), NativeHelpers.DecodeBase64(""))
 
     Friend senseHeader As New HTCContactsStyle2
     Private senseList As New SenseListControl
@@ -111,10 +111,10 @@ Public Class frmMyPost
         Try
             senseHeader.Dock = DockStyle.Top
             senseHeader.Location = New Point(0, 0)
-            senseHeader.Name = b.m("")
-            senseHeader.Size = New Size(0, If(sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.UcpN5ekwj(), 75, 37))
-            senseHeader.PrimaryText = b.m("")
-            senseHeader.SecondaryText = b.m("cgBlAGcAaQBzAHQAZQByAGUAZAAgAHQAbwAgAFQAZQBEAGUAVgA=")
+            senseHeader.Name = NativeHelpers.DecodeBase64("")
+            senseHeader.Size = New Size(0, If(ForumClient.ForumHelpers.IsVgaScreen(), 75, 37))
+            senseHeader.PrimaryText = NativeHelpers.DecodeBase64("")
+            senseHeader.SecondaryText = NativeHelpers.DecodeBase64("cgBlAGcAaQBzAHQAZQByAGUAZAAgAHQAbwAgAFQAZQBEAGUAVgA=")
             senseHeader.SecondaryTextForeColor = Color.FromArgb(75, 75, 75)
             senseHeader.PrimaryTextAlignment = StringAlignment.Near
             senseHeader.PrimaryTextFontSize = 10
@@ -125,7 +125,7 @@ Public Class frmMyPost
             senseList.IsSecondaryScrollType = False
             senseList.Location = New Point(0, 200)
             senseList.MinimumMovement = 15
-            senseList.Name = b.m("")
+            senseList.Name = NativeHelpers.DecodeBase64("")
             senseList.ShowScrollIndicator = False
             senseList.TabIndex = 1
             senseList.ThreadSleep = 116
@@ -138,7 +138,7 @@ Public Class frmMyPost
 
             textboxItem.LabelWidth = 25
             textboxItem.Height = 250
-            textboxItem.LabelText = b.m("")
+            textboxItem.LabelText = NativeHelpers.DecodeBase64("")
             textboxItem.Multiline = True
             textboxItem.ShowSeparator = False
             textboxItem.Text = ""
@@ -148,7 +148,7 @@ Public Class frmMyPost
 
             checkboxItem.ButtonAnimation = True
             checkboxItem.ProcessEntireButton = True
-            checkboxItem.SecondaryText = b.m("")
+            checkboxItem.SecondaryText = NativeHelpers.DecodeBase64("")
             checkboxItem.Status = ItemStatus.On
             checkboxItem.Height = IIf(Resolution.ScreenIsVGA, CType(37, SenseControls), CType(19, SenseControls)) + IIf(Resolution.ScreenIsVGA, 4, 2)
             checkboxItem.Visible = False
@@ -234,24 +234,24 @@ Public Class frmMyPost
     Private Sub MenuItem1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItem1.Click
         Application.DoEvents()
         sip.Enabled = False
-        If SenseAPIs.SenseMessageBox.Show(b.m(""), b.m("UwBlAG4AZAAgAFAAbwBzAHQAPwA="), CType(3, SenseMessageBoxButtons)) = DialogResult.No Then
+        If SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64(""), NativeHelpers.DecodeBase64("UwBlAG4AZAAgAFAAbwBzAHQAPwA="), CType(3, SenseMessageBoxButtons)) = DialogResult.No Then
             Exit Sub
         End If
         Cursor.Current = Cursors.WaitCursor
         Dim result As Object
-        Dim item As HTCContactsStyle4 = CType(senseList(itemName & b.m("IAA=")), HTCContactsStyle4)
+        Dim item As HTCContactsStyle4 = CType(senseList(itemName & NativeHelpers.DecodeBase64("IAA=")), HTCContactsStyle4)
         If PostMode = 0 Then
-            Dim url As String = sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.hAwrWACwZ
-            result = sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.H5GW5kNP5(url, b.m("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & b.m("") & secondValue & b.m("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & b.m("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & b.m("DQAKAA==") & sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.JiBhHq5Cq)) & b.m(""), Encoding.Default)
+            Dim url As String = ForumClient.ForumHelpers.LastPageUrl
+            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ResponseNodeName)) & NativeHelpers.DecodeBase64(""), Encoding.Default)
         Else
-            Dim url As String = sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.hAwrWACwZ
-            result = sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.H5GW5kNP5(url, b.m("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & b.m("") & secondValue & b.m("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & b.m("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & b.m("DQAKAA==") & sPRjhWPZLJwtTW6AFQ.oTZYxpyfRXFAAjsdF9.JiBhHq5Cq)) & b.m(""), Encoding.Default)
+            Dim url As String = ForumClient.ForumHelpers.LastPageUrl
+            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ResponseNodeName)) & NativeHelpers.DecodeBase64(""), Encoding.Default)
         End If
         Cursor.Current = Cursors.Default
-        If InStr(CType(result, System.Xml.XmlDocument).InnerText, b.m("MQA=")) > 0 Then
+        If InStr(CType(result, System.Xml.XmlDocument).InnerText, NativeHelpers.DecodeBase64("MQA=")) > 0 Then
             Close()
         Else
-            SenseAPIs.SenseMessageBox.Show(b.m("VABoAGUAcgBlACAAdwBhAHMAIABhACAAcAByAG8AYgBsAGUAbQAgAHcAaQB0AGgAIAB5AG8AdQByACAAcABvAHMAdAAhAA=="), b.m("UgBhAHAAaQBkAFIAZQBhAGQAIAAtACAATgBvAHQAIABzAGUAbgB0ACEA"), CType(0, SenseMessageBoxButtons))
+            SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64("VABoAGUAcgBlACAAdwBhAHMAIABhACAAcAByAG8AYgBsAGUAbQAgAHcAaQB0AGgAIAB5AG8AdQByACAAcABvAHMAdAAhAA=="), NativeHelpers.DecodeBase64("UgBhAHAAaQBkAFIAZQBhAGQAIAAtACAATgBvAHQAIABzAGUAbgB0ACEA"), CType(0, SenseMessageBoxButtons))
         End If
     End Sub
 
