@@ -26,7 +26,7 @@ Public Class ReplyScreenTests
 
     ''' <summary>Opens the reply screen for thread 42 of the forum on that port, as Sub Main does.</summary>
     Private Shared Function OpenScreen(ByVal port As Integer) As frmMyPost
-        ForumClient.ForumHelpers.LastPageUrl = "127.0.0.1:" & port & "/mobiquo/mobiquo.php"
+        ForumClient.ForumHelpers.LastPageUrl = "127.0.0.1:" & port & "/forum"
         Dim screen As New frmMyPost
         screen.SetPostData("42", "", "")
         screen.Show()
