@@ -12,8 +12,14 @@ namespace FBEntities.Example
 	{
 		static void Main(string[] args)
 		{
+			string json = WebDownloader.DownloadJSON(args[0]);
+			if (json == "")
+			{
+				Console.WriteLine("Nothing was downloaded from " + args[0] + ".");
+				return;
+			}
 			FBObject fbObject = new FBObject();
-			fbObject.Parse(JObject.Parse(WebDownloader.DownloadJSON(args[0])));
+			fbObject.Parse(JObject.Parse(json));
 			Console.WriteLine("id: " + fbObject.id);
 			Console.WriteLine("name: " + fbObject.name);
 		}

@@ -85,6 +85,8 @@ namespace FBEntities
 			Stream memStream = rsp.GetResponseStream();
 			StreamReader streamReader = new StreamReader(memStream);
 			retVal = streamReader.ReadToEnd();
+			streamReader.Close();
+			rsp.Close();
 			return retVal;
 		}
 

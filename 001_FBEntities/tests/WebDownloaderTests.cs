@@ -65,18 +65,22 @@ namespace FBEntities.Tests
 			{
 				if (r.PathAndQuery == "/login")
 					rsp.AppendHeader("Set-Cookie", "session=abc; Path=/");
+				rsp.ContentLength64 = 2;
 				LocalServer.Reply(rsp, "ok");
 			}))
 			{
+				// An answer with a Content-Length that is left open keeps its connection, and only
+				// two are allowed to one server: the third call of the session would wait.
 				CookieManager cookies = new CookieManager();
 				Assert.Equal("ok", WebDownloader.PostData(server.Url + "login", "user=me", cookies));
 				Assert.Equal("ok", WebDownloader.PostData(server.Url + "next", "a=1", cookies));
+				Assert.Equal("ok", WebDownloader.PostData(server.Url + "next", "a=2", cookies));
 				Assert.Equal("ok", WebDownloader.PostData(server.Url + "next", "a=1"));
 
 				Assert.Equal("user=me", server.Requests[0].Text);
 				Assert.Null(server.Requests[0].Cookie);
-				Assert.Equal("session=abc", server.Requests[1].Cookie);
-				Assert.Null(server.Requests[2].Cookie);
+				Assert.Equal("session=abc", server.Requests[2].Cookie);
+				Assert.Null(server.Requests[3].Cookie);
 			}
 		}
 

@@ -950,7 +950,7 @@ namespace DaldaLix
 				if(tapAndHoldEnabled == true && Math.Abs(e.X - mouseDownX) > fIconWidth)
 				{
 					isSliding = true;
-					currentSliderPos = e.X - IconSpacing / 2 - fIconWidth / 2;
+					currentSliderPos = Math.Min(Math.Max(e.X - IconSpacing / 2 - fIconWidth / 2, 0), maxSliderPos);
 					touchDistance = IconSpacing / 2 + fIconWidth / 2;
 					RaiseStartedSliding();
 				}

@@ -72,6 +72,17 @@ namespace DaldaLix.Tests
 		}
 
 		[Fact]
+		public void AFlickFromOffTheThumbToTheEndSelectsTheLastIcon()
+		{
+			Down(120);
+			Move(239);
+			Up(239);
+
+			Assert.Equal(2, slider.SelectedIndex);
+			Assert.Equal(new[] { "changed 1", "started", "changed 2", "stopped" }, events);
+		}
+
+		[Fact]
 		public void RemovingTheSelectedIconMovesTheSelectionBack()
 		{
 			slider.SelectedIndex = 2;
