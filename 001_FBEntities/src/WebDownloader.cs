@@ -280,12 +280,10 @@ namespace FBEntities
 
 		/// <summary>
 		/// Buffers the whole multipart body in memory so ContentLength is known before sending.
-		/// Every file part reuses the same disposition text built from args.
+		/// Each of args is sent as a form field, then each file as a part named "file" and its index.
 		/// </summary>
 		public static String UploadFilesToRemoteUrl(string url, string[] files, Dictionary<string, string> args)
 		{
-
-			string postData = EncodeDictionary(args, false);
 
 			long length = 0;
 
@@ -301,17 +299,25 @@ namespace FBEntities
 			Stream memStream = new System.IO.MemoryStream();
 
 			// Each part is preceded by CRLF, "--", the boundary and CRLF, and the same bytes
-			// follow every file. The body never gets a closing "--" terminator.
+			// follow every part but the last file, which gets the closing "--" terminator.
 			byte[] boundarybytes = System.Text.Encoding.ASCII.GetBytes(NEWLINE + "--" + boundary + NEWLINE);
+			byte[] closingbytes = System.Text.Encoding.ASCII.GetBytes(NEWLINE + "--" + boundary + "--" + NEWLINE);
 			memStream.Write(boundarybytes, 0, boundarybytes.Length);
 			length += boundarybytes.Length;
 
-			const string formdataTemplate = "Content-Disposition: form-data; {0}\r\n" +
-											" Content-Type: application/octet-stream\r\n\r\n";
+			foreach (KeyValuePair<string, string> pair in args)
+			{
+				byte[] fieldbytes = System.Text.Encoding.UTF8.GetBytes("Content-Disposition: form-data; name=\"" + pair.Key + "\"\r\n\r\n" + pair.Value);
+				memStream.Write(fieldbytes, 0, fieldbytes.Length);
+				memStream.Write(boundarybytes, 0, boundarybytes.Length);
+			}
+
+			const string formdataTemplate = "Content-Disposition: form-data; name=\"file{0}\"; filename=\"{1}\"\r\n" +
+											"Content-Type: application/octet-stream\r\n\r\n";
 
 			for (int i = 0; i < files.Length; i++)
 			{
-				string formitem = string.Format(formdataTemplate, postData);
+				string formitem = string.Format(formdataTemplate, i, Path.GetFileName(files[i]));
 				byte[] formitembytes = System.Text.Encoding.UTF8.GetBytes(formitem);
 				memStream.Write(formitembytes, 0, formitembytes.Length);
 				length += formitembytes.Length;
@@ -325,8 +331,9 @@ namespace FBEntities
 					memStream.Write(buffer, 0, bytesRead);
 					length += bytesRead;
 				}
-				memStream.Write(boundarybytes, 0, boundarybytes.Length);
-				length += boundarybytes.Length;
+				byte[] endbytes = i < files.Length - 1 ? boundarybytes : closingbytes;
+				memStream.Write(endbytes, 0, endbytes.Length);
+				length += endbytes.Length;
 				fileStream.Close();
 			}
 
@@ -433,10 +440,9 @@ namespace FBEntities
 					fileLength -= blockSize;
 					if (CallBack != null && CallBack is EventHandler<PercentCompleteArgs>)
 					{
-						// After the last block fileLength is zero or negative, so the final report
-						// can be above 100; 10000 bytes ends at (10000+2288)/10000, about 122%. An
-						// empty file skips the loop and never calls back.
-						double percent = (double) (fileBytes.Length - fileLength) / fileBytes.Length;
+						// After the last block fileLength is zero or negative, and counts as zero, so
+						// the final report is 100. An empty file skips the loop and never calls back.
+						double percent = (double) (fileBytes.Length - Math.Max(fileLength, 0)) / fileBytes.Length;
 						percent *= 100;
 						((EventHandler<PercentCompleteArgs>) CallBack).Invoke(null, new PercentCompleteArgs((int) percent));
 					}
@@ -455,10 +461,9 @@ namespace FBEntities
 			}
 			catch (WebException ex)
 			{
-				// Error responses are returned as text; if ex.Response is null, as on a timeout,
-				// this throws.
-				var reader = new StreamReader(ex.Response.GetResponseStream());
-				retVal = reader.ReadToEnd();
+				// Error responses are returned as text; with no response, as on a timeout, the
+				// text is empty.
+				retVal = ex.Response == null ? "" : new StreamReader(ex.Response.GetResponseStream()).ReadToEnd();
 			}
 
 			return retVal;
@@ -471,8 +476,8 @@ namespace FBEntities
 			request.UserAgent = userAgent;
 
 			String postData = doc.ToString();
-			// ASCII encoding turns any non-ASCII character in the XML into '?'.
-			ASCIIEncoding encoding = new ASCIIEncoding();
+			// UTF-8 keeps every character of the XML.
+			UTF8Encoding encoding = new UTF8Encoding();
 			byte[] bytes = encoding.GetBytes(postData);
 
 			request.ContentType = "text/xml";
@@ -498,7 +503,8 @@ namespace FBEntities
 			}
 			catch (WebException e)
 			{
-				String status = new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
+				// A failure with no response, such as a timeout, gives an empty string.
+				String status = e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
 				return status;
 			}
 		}
@@ -536,9 +542,9 @@ namespace FBEntities
 
 				request.ProtocolVersion = new Version(1, 1);
 				request.Headers.Add("Accept-Language: en-us");
-				// Claims gzip and deflate support, yet the response is read as plain text without
-				// decompressing.
+				// Claims gzip and deflate support, and the response is decompressed before it is read.
 				request.Headers.Add("Accept-Encoding: gzip, deflate");
+				request.AutomaticDecompression = DecompressionMethods.GZip | DecompressionMethods.Deflate;
 				request.Headers.Add("Cache-Control: no-cache");
 
 				Stream newStream = request.GetRequestStream();
@@ -556,15 +562,15 @@ namespace FBEntities
 			}
 			catch (WebException e)
 			{
-				String status = new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
+				// A failure with no response, such as a timeout, gives an empty string.
+				String status = e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
 				return status;
 			}
 		}
 
 		/// <summary>
 		/// Builds key=value pairs joined by '&amp;', with a leading '?' when questionMark is set.
-		/// The final character is trimmed, so an empty dict with questionMark gives an empty
-		/// string, while an empty dict without it throws.
+		/// The final character is trimmed, so an empty dict gives an empty string.
 		/// </summary>
 		private static String EncodeDictionary(Dictionary<String, String> dict, Boolean questionMark)
 		{
@@ -582,7 +588,8 @@ namespace FBEntities
 				builder.Append(HttpUtility.UrlEncode(pair.Value));
 				builder.Append("&");
 			}
-			builder.Remove(builder.Length - 1, 1);
+			if (builder.Length > 0)
+				builder.Remove(builder.Length - 1, 1);
 			return builder.ToString(); // The encoded dictionary
 		}
 

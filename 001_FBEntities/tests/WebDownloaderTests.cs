@@ -3,7 +3,11 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.IO.Compression;
+using System.Net;
+using System.Net.Sockets;
 using System.Text;
+using System.Threading;
 using System.Xml.Linq;
 using Xunit;
 using ZalveLor;
@@ -36,7 +40,13 @@ namespace FBEntities.Tests
 		[InlineData(HttpVerb.DELETE)]
 		public void MakeRequestSendsArgsAsAFormBody(HttpVerb verb)
 		{
-			using (LocalServer server = new LocalServer((r, rsp) => LocalServer.Reply(rsp, "done")))
+			// The answer comes gzip-compressed, as the request allows.
+			using (LocalServer server = new LocalServer((r, rsp) =>
+			{
+				rsp.AddHeader("Content-Encoding", "gzip");
+				using (GZipStream zip = new GZipStream(rsp.OutputStream, CompressionMode.Compress, true))
+					zip.Write(Encoding.UTF8.GetBytes("done"), 0, 4);
+			}))
 			{
 				Dictionary<string, string> args = new Dictionary<string, string> { { "message", "hi there" } };
 				string result = WebDownloader.MakeRequest(new Uri(server.Url), verb, args);
@@ -46,6 +56,10 @@ namespace FBEntities.Tests
 				Assert.Equal("/", server.Requests[0].PathAndQuery);
 				Assert.Equal("application/x-www-form-urlencoded", server.Requests[0].ContentType);
 				Assert.Equal("message=hi+there", server.Requests[0].Text);
+
+				// No args send an empty body.
+				Assert.Equal("done", WebDownloader.MakeRequest(new Uri(server.Url), verb, null));
+				Assert.Equal("", server.Requests[1].Text);
 			}
 		}
 
@@ -56,6 +70,37 @@ namespace FBEntities.Tests
 			{
 				Assert.Equal("{\"error\":\"bad\"}", WebDownloader.MakeRequest(new Uri(server.Url), HttpVerb.GET, null));
 			}
+		}
+
+		[Fact]
+		public void RequestsAnswerAnEmptyStringWhenTheServerClosesWithoutAResponse()
+		{
+			string file = TempFile(".txt");
+			File.WriteAllText(file, "file contents");
+			// Reads each whole request, then closes the connection with no answer.
+			TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+			listener.Start();
+			new Thread(() =>
+			{
+				try
+				{
+					while (true)
+						using (Socket socket = listener.AcceptSocket())
+						{
+							socket.ReceiveTimeout = 300;
+							try { while (socket.Receive(new byte[65536]) > 0) { } }
+							catch (SocketException) { }
+						}
+				}
+				catch (SocketException) { }
+			}) { IsBackground = true }.Start();
+			string url = "http://127.0.0.1:" + ((IPEndPoint) listener.LocalEndpoint).Port + "/";
+
+			Assert.Equal("", WebDownloader.MakeRequest(new Uri(url), HttpVerb.GET, null));
+			Assert.Equal("", WebDownloader.PostXml(new Uri(url), XDocument.Parse("<a/>")));
+			Assert.Equal("", WebDownloader.GetFileQueryResponse(new Dictionary<string, string>(), new FileInfo(file), "text/plain", url, null));
+			listener.Stop();
+			File.Delete(file);
 		}
 
 		[Fact]
@@ -95,12 +140,12 @@ namespace FBEntities.Tests
 		{
 			using (LocalServer server = new LocalServer((r, rsp) => LocalServer.Reply(rsp, "<ok/>")))
 			{
-				XDocument doc = XDocument.Parse("<methodCall><methodName>get_config</methodName></methodCall>");
+				XDocument doc = XDocument.Parse("<methodCall><methodName>get_config</methodName><params><param><value><string>Grüße</string></value></param></params></methodCall>");
 
 				Assert.Equal("<ok/>", WebDownloader.PostXml(new Uri(server.Url), doc));
 				Assert.Equal("POST", server.Requests[0].Method);
 				Assert.Equal("text/xml", server.Requests[0].ContentType);
-				Assert.Equal(doc.ToString(), server.Requests[0].Text);
+				Assert.Equal(Encoding.UTF8.GetBytes(doc.ToString()), server.Requests[0].Body);
 			}
 		}
 
@@ -138,7 +183,8 @@ namespace FBEntities.Tests
 				Received received = server.Requests[0];
 				string boundary = received.ContentType.Substring(received.ContentType.IndexOf("boundary=") + 9);
 				Assert.StartsWith("multipart/form-data", received.ContentType);
-				Assert.Equal("\r\n--" + boundary + "\r\nContent-Disposition: form-data; name=a\r\n Content-Type: application/octet-stream\r\n\r\nfile contents\r\n--" + boundary + "\r\n", received.Text);
+				Assert.Equal("\r\n--" + boundary + "\r\nContent-Disposition: form-data; name=\"name\"\r\n\r\na\r\n--" + boundary +
+					"\r\nContent-Disposition: form-data; name=\"file0\"; filename=\"" + Path.GetFileName(file) + "\"\r\nContent-Type: application/octet-stream\r\n\r\nfile contents\r\n--" + boundary + "--\r\n", received.Text);
 			}
 			File.Delete(file);
 		}

@@ -61,7 +61,6 @@ namespace DaldaLix.Example
 			form.Controls.Add(panel);
 			form.Shown += (sender, e) => panel.UpdateTransparency();
 			Application.Run(form);
-			((IDisposable) panel).Dispose();
 			((IDisposable) slider).Dispose();
 		}
 	}

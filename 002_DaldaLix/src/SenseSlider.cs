@@ -342,6 +342,7 @@ namespace DaldaLix
 		protected override void OnResize(EventArgs e)
 		{
 			UpdateValues();
+			recreateSelector = true;
 			currentSliderPos = GetSliderPosForIndex(fSelectedIndex);
 			Invalidate();
 			base.OnResize(e);
@@ -369,9 +370,12 @@ namespace DaldaLix
 				fImgList.RemoveAt(index);
 				UpdateValues();
 				// When the selected icon is removed, the selection moves to the previous icon, or
-				// to 0 when the first one is removed.
+				// to 0 when the first one is removed. When an earlier icon is removed, the index
+				// follows the selected icon.
 				if(fSelectedIndex == index)
 					SetSelectedIndex(index > 0 ? index - 1 : 0);
+				else if(fSelectedIndex > index)
+					SetSelectedIndex(fSelectedIndex - 1);
 				currentSliderPos = GetSliderPosForIndex(fSelectedIndex);
 				RecreateBuffers();
 				Invalidate();
@@ -738,6 +742,8 @@ namespace DaldaLix
 
 			//ターゲットのデバイスコンテキストを取得
 			IntPtr gg = g.GetHdc();
+			// The transparent case paints straight onto gg, and the off-screen handle is kept.
+			IntPtr paintHdc = offscreenHdc;
 
 			// 透過でなければ上余白を塗りつぶす。透過の場合はデバイスコンテキストを、先ほど取得した値にする
 			if(!(transparentBackground))
@@ -746,7 +752,7 @@ namespace DaldaLix
 				GradientFill.Fill(offscreenHdc, new Rectangle(0, 0, Width, topSpacing), BackColor, BackColor, 255, GradientFill.FillDirection.TopToBottom);
 			}
 			else
-				offscreenHdc = gg;
+				paintHdc = gg;
 
 			// 色物は全部できた。あとは貼り付けて塗るだけだ。
 			// バーどりょー底部分
@@ -760,13 +766,13 @@ namespace DaldaLix
 				iconBarOffset = currentSliderPos * maxIconBarOffset / maxSliderPos;
 
 			//アイコンバーを貼付
-			Win32Helper.BitBlt(offscreenHdc, 0, paintY, Width, Height - topSpacing, barHdc, iconBarOffset, 0, Win32Helper.SRCCOPY);
+			Win32Helper.BitBlt(paintHdc, 0, paintY, Width, Height - topSpacing, barHdc, iconBarOffset, 0, Win32Helper.SRCCOPY);
 
 			// カーソルを書くどりょー
 			// アイコン生成なら
 			if(fImgList.Count > 0)
 			{
-				DrawSelector(offscreenHdc, currentSliderPos, paintY - topSpacing);
+				DrawSelector(paintHdc, currentSliderPos, paintY - topSpacing);
 			}
 
 			//透過でなければ

@@ -184,9 +184,9 @@ namespace DaldaLix
 
         #region IDisposable Members
 
-        void IDisposable.Dispose()
+        protected override void Dispose(bool disposing)
         {
-            if (bgBmp != null)
+            if (disposing && !IsDisposed && bgBmp != null)
             {
                 if (bG != null)
                 {
@@ -196,7 +196,7 @@ namespace DaldaLix
                 }
                 bgBmp.Dispose();
             }
-            if (blackBmp != null)
+            if (disposing && !IsDisposed && blackBmp != null)
             {
                 if (blackG != null)
                 {
@@ -206,7 +206,7 @@ namespace DaldaLix
                 }
                 blackBmp.Dispose();
             }
-            if (bufferBmp != null)
+            if (disposing && !IsDisposed && bufferBmp != null)
             {
                 if (bufferG != null)
                 {
@@ -214,6 +214,7 @@ namespace DaldaLix
                 }
                 bufferBmp.Dispose();
             }
+            base.Dispose(disposing);
 
 
         }

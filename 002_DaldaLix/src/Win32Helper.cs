@@ -164,9 +164,9 @@ namespace DaldaLix
 
         private static uint GetColorRef(Color value)
         {
-            // The alpha byte lands in the top byte of the COLORREF, and the order is B,G,R with
-            // red in the low byte. For example, opaque red (A=255, R=255) gives 0xFF0000FF.
-            return ((uint)(value.A << 24) | (uint)(value.B << 16) | (uint)(value.G << 8) | value.R);
+            // The top byte of the COLORREF stays zero, and the order is B,G,R with red in the low
+            // byte. For example, red (R=255) gives 0x000000FF.
+            return ((uint)(value.B << 16) | (uint)(value.G << 8) | value.R);
         }
 
         public static void FillRoundedRectangle(Graphics graphics, Pen border, Color color, Rectangle rectangle, Size ellipseSize)
@@ -182,29 +182,35 @@ namespace DaldaLix
             if (color == Color.Empty)
             {
                 // Stock object 5 is the null brush, so an empty fill colour draws only the border.
-                // Stock objects are not created here, and only the pen is passed to DeleteObject
-                // in the finally block.
+                // Stock objects are not created here, so only a created brush is passed to
+                // DeleteObject in the finally block.
                 int stockObject = 5;//NULL_BRUSH
                 brush = Win32Helper.GetStockObject(stockObject);
             }
             else
                 brush = Win32Helper.CreateSolidBrush(GetColorRef(color));
+            IntPtr oldPen = IntPtr.Zero;
+            IntPtr oldBrush = IntPtr.Zero;
                 
             try
             {
                 // This aligns brush patterns to the rectangle corner and saves the previous origin
                 // into point so it can be restored afterwards.
                 Win32Helper.SetBrushOrgEx(hdc, rectangle.Left, rectangle.Top, ref point);
-                Win32Helper.SelectObject(hdc, hgdiObject);
-                Win32Helper.SelectObject(hdc, brush);
+                oldPen = Win32Helper.SelectObject(hdc, hgdiObject);
+                oldBrush = Win32Helper.SelectObject(hdc, brush);
                 Win32Helper.RoundRect(hdc, rectangle.Left, rectangle.Top, rectangle.Right, rectangle.Bottom,
                                       ellipseSize.Width, ellipseSize.Height);
             }
             finally
             {
-                // X and Y are passed here in the order point.Y, point.X.
-                Win32Helper.SetBrushOrgEx(hdc, point.Y, point.X, ref point);
+                Win32Helper.SetBrushOrgEx(hdc, point.X, point.Y, ref point);
+                // The old pen and brush are selected back, so the created ones can be deleted.
+                Win32Helper.SelectObject(hdc, oldPen);
+                Win32Helper.SelectObject(hdc, oldBrush);
                 Win32Helper.DeleteObject(hgdiObject);
+                if (color != Color.Empty)
+                    Win32Helper.DeleteObject(brush);
                 // The HDC must be released before the Graphics object is used again. Until then,
                 // managed drawing calls on it will fail.
                 graphics.ReleaseHdc(hdc);
@@ -337,8 +343,9 @@ namespace DaldaLix
             info.LedNum = 1; //the index number of LED
             info.OffOnBlink = state ? 1 : 0; //sets the state
 
-            // The result is ignored, so a device without this LED simply gives no feedback.
-            NLedSetDevice(1, ref info);
+            // Id 2 is NLED_SETTINGS_INFO_ID. The result is ignored, so a device without this LED
+            // simply gives no feedback.
+            NLedSetDevice(2, ref info);
         }
 
         private static void VibrateThreadRun()

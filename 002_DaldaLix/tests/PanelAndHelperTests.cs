@@ -1,3 +1,4 @@
+using System;
 using System.Drawing;
 using System.Reflection;
 using System.Windows.Forms;
@@ -10,6 +11,7 @@ namespace DaldaLix.Tests
 		[Fact]
 		public void APaintAfterUpdateTransparencyFillsABufferOfThePanelsSize()
 		{
+			Bitmap buffer;
 			using (Form form = new Form())
 			{
 				TransparentPanel panel = new TransparentPanel { Bounds = new Rectangle(10, 10, 120, 80) };
@@ -22,9 +24,12 @@ namespace DaldaLix.Tests
 				panel.Refresh();
 				Application.DoEvents();
 
-				Assert.NotNull(panel.GetBuffer());
-				Assert.Equal(panel.Size, panel.GetBuffer().Size);
+				buffer = panel.GetBuffer();
+				Assert.NotNull(buffer);
+				Assert.Equal(panel.Size, buffer.Size);
 			}
+			// Closing the form released the panel's buffers.
+			Assert.Throws<ArgumentException>(() => buffer.Width);
 		}
 
 		[Fact]

@@ -10,6 +10,7 @@ namespace DaldaLix.Tests
 	public class RecordingImage : IImage
 	{
 		public readonly List<RECT> Drawn = new List<RECT>();
+		public readonly List<IntPtr> Hdcs = new List<IntPtr>();
 
 		public void GetPhysicalDimension(out Size size)
 		{
@@ -20,6 +21,7 @@ namespace DaldaLix.Tests
 		{
 			Assert.Equal(48, srcRect.Right);
 			Drawn.Add(dstRect);
+			Hdcs.Add(hdc);
 		}
 	}
 }

@@ -91,6 +91,10 @@ namespace DaldaLix.Tests
 			Assert.Equal(1, slider.SelectedIndex);
 			Assert.Equal(2, slider.NoOfIcons);
 			Assert.Equal(new[] { "changed 2", "changed 1" }, events);
+
+			// Removing an earlier icon keeps the selection on the same icon.
+			slider.RemoveIconAt(0);
+			Assert.Equal(0, slider.SelectedIndex);
 		}
 
 		[Fact]
@@ -116,6 +120,10 @@ namespace DaldaLix.Tests
 				slider.DrawSenseSliderToBuffer(graphics, 0, 0, true);
 				slider.DrawIcon(graphics, 1, 5, 6, 30, 20);
 				Assert.Equal(new Rectangle(5, 6, 30, 20), Rectangle.FromLTRB(icon.Drawn[5].Left, icon.Drawn[5].Top, icon.Drawn[5].Right, icon.Drawn[5].Bottom));
+
+				// After a transparent draw, the thumb goes to the off-screen buffer again.
+				slider.DrawSenseSliderToBuffer(graphics, 0, 0, false);
+				Assert.Equal(icon.Hdcs[3], icon.Hdcs[6]);
 				graphics.Clear(Color.White);
 			}
 		}

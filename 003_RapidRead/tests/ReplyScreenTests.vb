@@ -145,6 +145,15 @@ Public Class ReplyScreenTests
     End Sub
 
     <Fact>
+    Public Sub APostAnsweredByTheForumPutsTheCursorBack()
+        Dim forum As New AnsweringForum("1")
+        Dim answer As Object = ForumClient.ForumHelpers.PostXmlRequest("127.0.0.1:" & forum.Port & "/forum", "<methodCall><methodName>get_config</methodName></methodCall>", Encoding.Default)
+
+        Assert.IsType(Of Xml.XmlDocument)(answer)
+        Assert.Same(Cursors.Default, Cursor.Current)
+    End Sub
+
+    <Fact>
     Public Sub AnsweringNoSendsNothing()
         Dim forum As New AnsweringForum("1")
         Dim screen As frmMyPost = OpenScreen(forum.Port)

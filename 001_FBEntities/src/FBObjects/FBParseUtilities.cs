@@ -14,7 +14,7 @@ namespace FBEntities.FBObjects
     {
         private static string curDir;
 
-        private static string sessionLoginUrl = "http://www.{0}.com/login.php?api_key={1}&v=1.0&auth_token={2}";
+        private static string sessionLoginUrl = "https://www.{0}.com/login.php?api_key={1}&v=1.0&auth_token={2}";
         private static string restApiUrl = "https://api." + DALRATIAFacebook.Settings.Domain + ".com/method";
 
         public static string authKey;
@@ -83,13 +83,12 @@ namespace FBEntities.FBObjects
             string access_token = authKey.Split('=').Last();
 
             var parameters = new Dictionary<string, string>() {
-                {"auth_key", access_token }, //auth key                
+                {"access_token", access_token }, //auth key                
             };
             string url = string.Format("https://graph." + DALRATIAFacebook.Settings.Domain + ".com/{0}/likes", id);
             string text = WebDownloader.MakeRequest(new Uri(url), HttpVerb.POST, parameters);
-            // This returns true when the reply contains "OAuthException", which is the opposite
-            // sense of LikeREST.
-            return text.Contains("OAuthException");
+            // Like LikeREST, this returns true when the reply has no "OAuthException".
+            return !text.Contains("OAuthException");
         }
 
         public static void Unlike(string id)
@@ -97,7 +96,7 @@ namespace FBEntities.FBObjects
             string access_token = authKey.Split('=').Last();
 
             var parameters = new Dictionary<string, string>() {
-                {"auth_key", access_token }, //auth key                
+                {"access_token", access_token }, //auth key                
             };
             string url = string.Format("https://graph." + DALRATIAFacebook.Settings.Domain + ".com/{0}/likes", id);
             string text = WebDownloader.MakeRequest(new Uri(url), HttpVerb.DELETE, parameters);
@@ -108,7 +107,7 @@ namespace FBEntities.FBObjects
             string access_token = authKey.Split('=').Last();
 
             var parameters = new Dictionary<string, string>() {
-                {"auth_key", access_token }, //auth key                
+                {"access_token", access_token }, //auth key                
                 {"message", text } //message
             };
             string url = string.Format("https://graph." + DALRATIAFacebook.Settings.Domain + ".com/{0}/{1}", id, type);

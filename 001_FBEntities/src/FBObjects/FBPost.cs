@@ -109,13 +109,17 @@ namespace FBEntities.FBObjects
 
         public FBComment AddComment(string comment)
         {
-            // The REST reply is ignored, so a failed comment still leads to the reload below.
-            FBParseUtilities.PostTextREST(id, "stream.addComment", new string[] { "comment", comment });
+            // A failed comment returns null, with no reload and no Updated.
+            string resp = FBParseUtilities.PostTextREST(id, "stream.addComment", new string[] { "comment", comment });
+            if (String.IsNullOrEmpty(resp) || FBParseUtilities.HasError(resp))
+                return null;
             //to display properly comments, reload everything, and ignore cache
             updatePost();
             FBCache.BlockNextCache = true;
-            // commentsConnection is recreated by updatePost, but if updatePost returned false and
-            // comments were never read before, this field is still null and the call throws.
+            // commentsConnection is recreated by updatePost; if updatePost returned false and
+            // comments were never read before, it is created here.
+            if (commentsConnection == null)
+                commentsConnection = new FBEntities.FBConnections.FBCommentsConnection();
             commentsConnection.Parse(id);
 
             if (Updated != null)

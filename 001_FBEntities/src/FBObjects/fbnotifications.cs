@@ -101,8 +101,10 @@ namespace FBEntities.FBObjects
 				JObject o = JObject.Parse(s);
 				JArray objs = o["notifications"] as JArray;
 				List<FBNotificationListObject> sth = new List<FBNotificationListObject>();
-				// objs is null when the response has no "notifications" array, and Count then
-				// throws.
+				// objs is null when the response has no "notifications" array, and the stored list
+				// is kept.
+				if (objs == null)
+					return;
 				for (int i = 0; i < objs.Count; i++)
 				{
 					if (objs[i].Type == JTokenType.Null)
@@ -111,9 +113,9 @@ namespace FBEntities.FBObjects
 					obj.Parse(objs[i] as JObject);
 					sth.Add(obj);
 				}
-				// Change is judged by count only, so a list with the same number of different
-				// items is not stored and raises no event.
-				if (_list.Count != sth.Count)
+				// Change is judged by the notification ids, so a list with the same number of
+				// different items is stored and raises the events too.
+				if (!_list.Select(n => n.notification_id).SequenceEqual(sth.Select(n => n.notification_id)))
 				{
 					_list = sth;
 					Show = true;

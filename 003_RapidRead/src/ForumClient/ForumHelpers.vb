@@ -72,9 +72,9 @@ Namespace ForumClient
 
             Catch ex As Exception
                 MsgBox(Err.Description)
+            Finally
+                Cursor.Current = Cursors.Default
             End Try
-
-            Cursor.Current = Cursors.Default
         End Function
 
         Friend Function GetNodeText(ByVal parentNode As XmlNode, ByVal xpath As String)
@@ -102,7 +102,7 @@ Namespace ForumClient
                     writer.WriteString(CStr(IIf(forumItem.UserName = "", NativeHelpers.DecodeBase64(""), forumItem.UserName)))
                     writer.WriteEndElement()
                     writer.WriteStartElement(NativeHelpers.DecodeBase64("UABhAHMAcwB3AG8AcgBkAA=="))
-                    writer.WriteString(CStr(IIf(forumItem.PassWord = "", NativeHelpers.DecodeBase64(""), forumItem.PassWord)))
+                    writer.WriteString(CStr(If(forumItem.PassWord = "", NativeHelpers.DecodeBase64(""), Convert.ToBase64String(ProtectedData.Protect(Encoding.UTF8.GetBytes(forumItem.PassWord), Nothing, DataProtectionScope.CurrentUser)))))
                     writer.WriteEndElement()
                     writer.WriteStartElement(NativeHelpers.DecodeBase64("UABvAHMAdABQAGUAcgBQAGEAZwBlAA=="))
                     writer.WriteString(CStr(forumItem.PostsPerPage))
@@ -181,16 +181,15 @@ Namespace ForumClient
             Try
                 If IO.File.Exists(ResourcesDirectory + fileName + NativeHelpers.DecodeBase64("")) Then Return ResourcesDirectory + fileName + NativeHelpers.DecodeBase64("")
                 Dim request As System.Net.HttpWebRequest = CType(WebRequest.Create(imageUrl), HttpWebRequest)
-                Dim response As System.Net.HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-                Dim image As System.Drawing.Image = New Bitmap(response.GetResponseStream())
-                response.Close()
-                Dim pictureBox As New PictureBox
-                pictureBox.Image = image
-                If SaveFiles Then
-                    If Not IO.Directory.Exists(ResourcesDirectory) Then IO.Directory.CreateDirectory(ResourcesDirectory)
-                    pictureBox.Image.Save(ResourcesDirectory + fileName + NativeHelpers.DecodeBase64(""), System.Drawing.Imaging.ImageFormat.Png)
-                    Return ResourcesDirectory + fileName + NativeHelpers.DecodeBase64("")
-                End If
+                Using response As System.Net.HttpWebResponse = CType(request.GetResponse(), HttpWebResponse), image As System.Drawing.Image = New Bitmap(response.GetResponseStream()), pictureBox As New PictureBox
+                    response.Close()
+                    pictureBox.Image = image
+                    If SaveFiles Then
+                        If Not IO.Directory.Exists(ResourcesDirectory) Then IO.Directory.CreateDirectory(ResourcesDirectory)
+                        pictureBox.Image.Save(ResourcesDirectory + fileName + NativeHelpers.DecodeBase64(""), System.Drawing.Imaging.ImageFormat.Png)
+                        Return ResourcesDirectory + fileName + NativeHelpers.DecodeBase64("")
+                    End If
+                End Using
             Catch ex As Exception
                 MsgBox(Err.Description)
             End Try
@@ -211,16 +210,15 @@ Namespace ForumClient
                 End If
                 If IO.File.Exists(RootDirectory + fileName) Then Return RootDirectory + fileName
                 Dim request As System.Net.HttpWebRequest = CType(WebRequest.Create(imageUrl), HttpWebRequest)
-                Dim response As System.Net.HttpWebResponse = CType(request.GetResponse(), HttpWebResponse)
-                Dim image As System.Drawing.Image = New Bitmap(response.GetResponseStream())
-                response.Close()
-                Dim pictureBox As New PictureBox
-                pictureBox.Image = image
-                If SaveFiles Then
-                    If Not IO.Directory.Exists(RootDirectory) Then IO.Directory.CreateDirectory(RootDirectory)
-                    pictureBox.Image.Save(RootDirectory + fileName, System.Drawing.Imaging.ImageFormat.Png)
-                    Return RootDirectory + fileName
-                End If
+                Using response As System.Net.HttpWebResponse = CType(request.GetResponse(), HttpWebResponse), image As System.Drawing.Image = New Bitmap(response.GetResponseStream()), pictureBox As New PictureBox
+                    response.Close()
+                    pictureBox.Image = image
+                    If SaveFiles Then
+                        If Not IO.Directory.Exists(RootDirectory) Then IO.Directory.CreateDirectory(RootDirectory)
+                        pictureBox.Image.Save(RootDirectory + fileName, System.Drawing.Imaging.ImageFormat.Png)
+                        Return RootDirectory + fileName
+                    End If
+                End Using
             Catch ex As Exception
                 MsgBox(Err.Description)
             End Try

@@ -451,8 +451,10 @@ namespace FBEntities.FBObjects.User
             // The reply is not checked, and the method always returns true.
             FBParseUtilities.PostTextREST(id, "status.set", new string[] { "status", status });
             FBCache.BlockNextCache = true;
-            // statuses is used directly, not through the Statuses property, so it throws if the
-            // statuses list was never read.
+            // statuses is used directly, not through the Statuses property, so it is created here
+            // if the statuses list was never read.
+            if (statuses == null)
+                statuses = new FBConnections.User.FBStatuses();
             statuses.data.Clear();
             statuses.Parse(id);
             if (Updated != null)
