@@ -186,7 +186,6 @@ namespace FBEntities
 		/// </summary>
 		public static bool DownloadImageFile(String filePath, String url)
 		{
-			FileStream fs = null;
 			HttpWebRequest httpRequest = null;
 			HttpWebResponse httpResponse = null;
 			bool retVal = false;
@@ -233,7 +232,6 @@ namespace FBEntities
 			catch (System.Exception) { /*swallow_exception*/ }
 			finally
 			{
-				if (fs != null) { fs.Close(); fs = null; }
 				if (httpRequest != null) { httpRequest = null; }
 				if (httpResponse != null) { httpResponse.Close(); httpResponse = null; }
 			}
@@ -247,15 +245,12 @@ namespace FBEntities
 		/// </summary>
 		public static Stream DownloadImageFile(String url)
 		{
-			FileStream fs = null;
 			HttpWebRequest httpRequest = null;
 			HttpWebResponse httpResponse = null;
 			Stream retVal = null;
 
 			try
 			{
-				byte[] buff = new byte[300 * 1024];
-
 				httpRequest = (HttpWebRequest) WebRequest.Create(url);
 				httpRequest.Method = "GET";
 				httpRequest.Timeout = 120000;
@@ -269,7 +264,6 @@ namespace FBEntities
 			catch (System.Exception) { /*swallow_exception*/ }
 			finally
 			{
-				if (fs != null) { fs.Close(); fs = null; }
 				if (httpRequest != null) { httpRequest = null; }
 				// The response is closed here only if no stream was handed out.
 				if (httpResponse != null && retVal == null) { httpResponse.Close(); httpResponse = null; };
@@ -290,11 +284,11 @@ namespace FBEntities
 			// Tick-based boundary; the body is assumed never to contain this text.
 			string boundary = "----------------------------" + DateTime.Now.Ticks.ToString("x");
 
-			HttpWebRequest httpWebRequest2 = (HttpWebRequest) HttpWebRequest.Create(url);
-			httpWebRequest2.ContentType = "multipart/form-data; boundary=" + boundary;
-			httpWebRequest2.Method = "POST";
-			httpWebRequest2.KeepAlive = true;
-			httpWebRequest2.Credentials = System.Net.CredentialCache.DefaultCredentials;
+			HttpWebRequest httpWebRequest = (HttpWebRequest) HttpWebRequest.Create(url);
+			httpWebRequest.ContentType = "multipart/form-data; boundary=" + boundary;
+			httpWebRequest.Method = "POST";
+			httpWebRequest.KeepAlive = true;
+			httpWebRequest.Credentials = System.Net.CredentialCache.DefaultCredentials;
 
 			Stream memStream = new System.IO.MemoryStream();
 
@@ -339,9 +333,9 @@ namespace FBEntities
 
 			// ContentLength comes from memStream.Length; the running total kept in length is not
 			// used for it.
-			httpWebRequest2.ContentLength = memStream.Length;
+			httpWebRequest.ContentLength = memStream.Length;
 
-			Stream requestStream = httpWebRequest2.GetRequestStream();
+			Stream requestStream = httpWebRequest.GetRequestStream();
 
 			memStream.Position = 0;
 			byte[] tempBuffer = new byte[memStream.Length];
@@ -350,16 +344,16 @@ namespace FBEntities
 			requestStream.Write(tempBuffer, 0, tempBuffer.Length);
 			requestStream.Close();
 
-			WebResponse webResponse2 = httpWebRequest2.GetResponse();
+			WebResponse webResponse = httpWebRequest.GetResponse();
 
-			Stream stream2 = webResponse2.GetResponseStream();
-			StreamReader streamReader = new StreamReader(stream2);
+			Stream responseStream = webResponse.GetResponseStream();
+			StreamReader streamReader = new StreamReader(responseStream);
 
 			string retVal = streamReader.ReadToEnd();
 
-			webResponse2.Close();
-			httpWebRequest2 = null;
-			webResponse2 = null;
+			webResponse.Close();
+			httpWebRequest = null;
+			webResponse = null;
 
 			return retVal;
 		}
@@ -471,7 +465,7 @@ namespace FBEntities
 
 		public static String PostXml(Uri url, XDocument doc)
 		{
-			HttpWebRequest request = (HttpWebRequest) (WebRequest.Create(url) as HttpWebRequest);
+			HttpWebRequest request = (HttpWebRequest) WebRequest.Create(url);
 			request.Method = "POST";
 			request.UserAgent = userAgent;
 
@@ -504,8 +498,7 @@ namespace FBEntities
 			catch (WebException e)
 			{
 				// A failure with no response, such as a timeout, gives an empty string.
-				String status = e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
-				return status;
+				return e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
 			}
 		}
 
@@ -522,7 +515,7 @@ namespace FBEntities
 			}
 			if (args == null)
 				args = new Dictionary<String, String>();
-			HttpWebRequest request = (HttpWebRequest) (WebRequest.Create(url) as HttpWebRequest);
+			HttpWebRequest request = (HttpWebRequest) WebRequest.Create(url);
 			request.Method = httpVerb.ToString();
 			request.UserAgent = userAgent;
 
@@ -563,8 +556,7 @@ namespace FBEntities
 			catch (WebException e)
 			{
 				// A failure with no response, such as a timeout, gives an empty string.
-				String status = e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
-				return status;
+				return e.Response == null ? "" : new StreamReader(e.Response.GetResponseStream()).ReadToEnd();
 			}
 		}
 

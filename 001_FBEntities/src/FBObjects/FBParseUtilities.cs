@@ -99,7 +99,7 @@ namespace FBEntities.FBObjects
                 {"access_token", access_token }, //auth key                
             };
             string url = string.Format("https://graph." + DALRATIAFacebook.Settings.Domain + ".com/{0}/likes", id);
-            string text = WebDownloader.MakeRequest(new Uri(url), HttpVerb.DELETE, parameters);
+            WebDownloader.MakeRequest(new Uri(url), HttpVerb.DELETE, parameters);
         }
 
         public static void PostText(string id, string type, string text)
@@ -111,7 +111,7 @@ namespace FBEntities.FBObjects
                 {"message", text } //message
             };
             string url = string.Format("https://graph." + DALRATIAFacebook.Settings.Domain + ".com/{0}/{1}", id, type);
-            string downloadedData = WebDownloader.MakeRequest(new Uri(url), HttpVerb.POST, parameters);
+            WebDownloader.MakeRequest(new Uri(url), HttpVerb.POST, parameters);
         }
 
         internal static void AddOptionalParameter(IDictionary<string, string> dict, string key, long value)
@@ -210,10 +210,7 @@ namespace FBEntities.FBObjects
                 {text[0], text[1]},
                 {"post_id", id }
             };
-            string resp = WebDownloader.MakeRequest(new Uri(String.Format("{0}/{1}", restApiUrl, method)), HttpVerb.GET, parameters);
-
-            return resp;
-            
+            return WebDownloader.MakeRequest(new Uri(String.Format("{0}/{1}", restApiUrl, method)), HttpVerb.GET, parameters);
         }
 
         /// <summary>
@@ -265,12 +262,11 @@ namespace FBEntities.FBObjects
             // Only generic fields are considered here. The element type must implement IFBObject
             // and the field must expose Clear and Add.
             if (field.FieldType.GetGenericArguments().Count() == 0) return false;
-            var typ = field.FieldType.GetGenericArguments()[0];
-            var inters = typ.GetInterfaces();
+            var elementType = field.FieldType.GetGenericArguments()[0];
+            var inters = elementType.GetInterfaces();
 
             if (inters.Count(i => i.Equals(typeof(IFBObject))) > 0)
             {
-                var enumType = field.FieldType.GetGenericArguments()[0];
                 var clearMethod = field.FieldType.GetMethod("Clear");
                 // The existing list is cleared in place rather than replaced, so the field must
                 // already hold an instance; a null list throws here.
@@ -283,7 +279,7 @@ namespace FBEntities.FBObjects
                     // Null entries in the array are skipped, so the list can end up shorter than
                     // the JSON array.
                     if (jArray[i].Type == JTokenType.Null) continue; //Ignore currently.
-                    IFBObject ifbobj = (IFBObject)Activator.CreateInstance(enumType);
+                    IFBObject ifbobj = (IFBObject)Activator.CreateInstance(elementType);
                     // Each item that is not null must be a JSON object, or the cast throws.
                     ifbobj.Parse((JObject)jArray[i]);
                     addMtd.Invoke(field.GetValue(item), new object[] { ifbobj });
@@ -368,7 +364,7 @@ namespace FBEntities.FBObjects
                 // through as null and end up as the type's default.
                 case JTokenType.Float:
                     {
-                        float val = (float)(float)jToken;
+                        float val = (float)jToken;
                         obj = val;
                         break;
                     }

@@ -100,7 +100,7 @@ namespace FBEntities.FBObjects
 			{
 				JObject o = JObject.Parse(s);
 				JArray objs = o["notifications"] as JArray;
-				List<FBNotificationListObject> sth = new List<FBNotificationListObject>();
+				List<FBNotificationListObject> newList = new List<FBNotificationListObject>();
 				// objs is null when the response has no "notifications" array, and the stored list
 				// is kept.
 				if (objs == null)
@@ -111,13 +111,13 @@ namespace FBEntities.FBObjects
 						continue;
 					FBNotificationListObject obj = new FBNotificationListObject();
 					obj.Parse(objs[i] as JObject);
-					sth.Add(obj);
+					newList.Add(obj);
 				}
 				// Change is judged by the notification ids, so a list with the same number of
 				// different items is stored and raises the events too.
-				if (!_list.Select(n => n.notification_id).SequenceEqual(sth.Select(n => n.notification_id)))
+				if (!_list.Select(n => n.notification_id).SequenceEqual(newList.Select(n => n.notification_id)))
 				{
-					_list = sth;
+					_list = newList;
 					Show = true;
 					if (ListUpdated != null)
 						ListUpdated(this, new EventArgs());
@@ -132,11 +132,11 @@ namespace FBEntities.FBObjects
 			if (!string.IsNullOrEmpty(s))
 			{
 				JObject o = JObject.Parse(s);
-				FBNotificationObject sth = new FBNotificationObject(o);
+				FBNotificationObject newNotification = new FBNotificationObject(o);
 				// The first successful fetch always counts as a change.
-				if (_notification == null || !_notification.Equals(sth))
+				if (_notification == null || !_notification.Equals(newNotification))
 				{
-					_notification = sth;
+					_notification = newNotification;
 					if (NotificationUpdated != null)
 						NotificationUpdated(this, new EventArgs());
 					if (Updated != null)
