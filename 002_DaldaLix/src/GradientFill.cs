@@ -7,13 +7,12 @@ namespace DaldaLix
     sealed class GradientFill
     {
         /// <summary>
-        /// The values equal GRADIENT_FILL_RECT_H and GRADIENT_FILL_RECT_V, so the enum is cast
-        /// straight to the dwMode argument.
+        /// The values are GradientFill's modes, so the enum is cast straight to the dwMode argument.
         /// </summary>
         public enum FillDirection
         {
-            LeftToRight = 0x00000000,
-            TopToBottom = 0x00000001
+            LeftToRight = Win32Helper.GRADIENT_FILL_RECT_H,
+            TopToBottom = Win32Helper.GRADIENT_FILL_RECT_V
         }
 
         /// <summary>

@@ -439,15 +439,12 @@ namespace DaldaLix
 			Single r = (c1.R * factor > 255f ? 255f : c1.R * factor);
 			Single g = (c1.G * factor > 255f ? 255f : c1.G * factor);
 			Single b = (c1.B * factor > 255f ? 255f : c1.B * factor);
-			Color c2 = Color.FromArgb((int)r, (int)g, (int)b);
-			return c2;
+			return Color.FromArgb((int)r, (int)g, (int)b);
 		}
 
-		private void DrawSliderBG(Graphics target, Rectangle r)
+		private void DrawSliderBG(Graphics g, Rectangle r)
 		{
 			int height = r.Height;
-
-			Graphics g = target;
 
 			//6本の線
 			Pen borderPen = new Pen(fBorderBaseColor);
@@ -522,26 +519,26 @@ namespace DaldaLix
 										  GradientFill.FillDirection.TopToBottom);
 
 			//下段の残り
-			SolidBrush d410 = new SolidBrush(AdjustBrightness(gradBrightColor, 1.02f));
+			SolidBrush remainderBrush = new SolidBrush(AdjustBrightness(gradBrightColor, 1.02f));
 
 			// The last fill runs to the bottom of r, so rounding in the bands above leaves no gap.
-			g.FillRectangle(d410,
+			g.FillRectangle(remainderBrush,
 							new Rectangle(r.Left,
 										  topOfWay + (height / 4) + (height / 8),
 										  r.Width,
 										  r.Height - (topOfWay + (height / 4) + (height / 8))));
 
-			((IDisposable)d410).Dispose();
-			((IDisposable)lessDarkBrush).Dispose();
+			remainderBrush.Dispose();
+			lessDarkBrush.Dispose();
 		}
 
 		/// <summary>
 		/// アイコンを描画
 		/// </summary>
-		/// <param name="g">描画ターゲット</param>
+		/// <param name="hdc">描画ターゲット</param>
 		/// <param name="_topSpacing">上端のスペース</param>
 		/// <param name="height">描画する高さ</param>
-		private void DrawIcons(IntPtr g, int _topSpacing, int height)
+		private void DrawIcons(IntPtr hdc, int _topSpacing, int height)
 		{
 			if(NoOfIcons == 0) return;
 			
@@ -552,7 +549,7 @@ namespace DaldaLix
 			for(int i = 0; i < NoOfIcons; i++)
 			{
 				// Half the spacing is put on each side, so every icon is centred in its slot.
-				fImgList[i].Draw(g, createX + fIconSpacing / 2, createdY, fIconWidth, fIconHeight);
+				fImgList[i].Draw(hdc, createX + fIconSpacing / 2, createdY, fIconWidth, fIconHeight);
 				createX += fIconWidth + fIconSpacing;
 			}
 		}
@@ -668,15 +665,15 @@ namespace DaldaLix
 			//つまみに現在のアイコンを表示する
 			if(fShowHoveredIconOnThumb == true)
 			{
-				SliderIcon b = null;
+				SliderIcon hoveredIcon = null;
 				if(isSliding)
-					b = fImgList[GetIndexForSliderPos(currentSliderPos + maxSliderPos / (NoOfIcons - 1) / 2)]; //つまみとの当たり判定を正確に
+					hoveredIcon = fImgList[GetIndexForSliderPos(currentSliderPos + maxSliderPos / (NoOfIcons - 1) / 2)]; //つまみとの当たり判定を正確に
 				else
-					b = fImgList[fSelectedIndex];
+					hoveredIcon = fImgList[fSelectedIndex];
 
-				if(b != null)
+				if(hoveredIcon != null)
 				{
-					b.Draw(target, x + fIconSpacing / 2, y + Height / 2 - fIconHeight / 2, fIconWidth, fIconHeight);
+					hoveredIcon.Draw(target, x + fIconSpacing / 2, y + Height / 2 - fIconHeight / 2, fIconWidth, fIconHeight);
 				}
 			}
 		}
@@ -741,8 +738,8 @@ namespace DaldaLix
 			}
 
 			//ターゲットのデバイスコンテキストを取得
-			IntPtr gg = g.GetHdc();
-			// The transparent case paints straight onto gg, and the off-screen handle is kept.
+			IntPtr targetHdc = g.GetHdc();
+			// The transparent case paints straight onto targetHdc, and the off-screen handle is kept.
 			IntPtr paintHdc = offscreenHdc;
 
 			// 透過でなければ上余白を塗りつぶす。透過の場合はデバイスコンテキストを、先ほど取得した値にする
@@ -752,7 +749,7 @@ namespace DaldaLix
 				GradientFill.Fill(offscreenHdc, new Rectangle(0, 0, Width, topSpacing), BackColor, BackColor, 255, GradientFill.FillDirection.TopToBottom);
 			}
 			else
-				paintHdc = gg;
+				paintHdc = targetHdc;
 
 			// 色物は全部できた。あとは貼り付けて塗るだけだ。
 			// バーどりょー底部分
@@ -778,9 +775,9 @@ namespace DaldaLix
 			//透過でなければ
 			if(!transparentBackground)
 			 	//オフスクリーンバッファを本チャン
-				 Win32Helper.BitBlt(gg, x, y, offScreenBitmap.Width, offScreenBitmap.Height, offscreenHdc, 0, 0, Win32Helper.SRCCOPY);
+				 Win32Helper.BitBlt(targetHdc, x, y, offScreenBitmap.Width, offScreenBitmap.Height, offscreenHdc, 0, 0, Win32Helper.SRCCOPY);
 
-			g.ReleaseHdc(gg);
+			g.ReleaseHdc(targetHdc);
 
 		}
 
@@ -993,7 +990,7 @@ namespace DaldaLix
 		private int GetSliderPosForIndex(int index)
 		{
 			if(NoOfIcons > 1)
-				return (int)(((float)index / (float)(NoOfIcons - 1)) * maxSliderPos);
+				return (int)(((float)index / (NoOfIcons - 1)) * maxSliderPos);
 			else return 0;
 		}
 
@@ -1006,7 +1003,7 @@ namespace DaldaLix
 		{
 			int retVal = 0;
 			if(NoOfIcons > 1)
-				retVal = (int)(((float) sliderPos / (float)maxSliderPos) * (NoOfIcons - 1));
+				retVal = (int)(((float) sliderPos / maxSliderPos) * (NoOfIcons - 1));
 			if(retVal >= NoOfIcons || retVal < 0)
 				retVal = -1;
 			return retVal;

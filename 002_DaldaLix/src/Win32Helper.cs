@@ -44,7 +44,7 @@ namespace DaldaLix
             public UInt16 Alpha;
 
             public TRIVERTEX(int x, int y, Color color, UInt16 alpha)
-                : this(x, y, (UInt16) color.R, (UInt16) color.G, (UInt16) color.B, alpha)
+                : this(x, y, color.R, color.G, color.B, alpha)
             {
             }
 
