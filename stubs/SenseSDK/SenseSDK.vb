@@ -8,11 +8,6 @@ Namespace StedySoft.SenseSDK
         [On]
     End Enum
 
-    ''' <summary>Named sizes of the SDK's controls; the screen passes plain numbers.</summary>
-    Public Enum SenseControls
-        None
-    End Enum
-
     Public Class SIP
         Public Shared Sub Enable(ByVal handle As IntPtr)
         End Sub

@@ -33,7 +33,7 @@ Namespace ForumClient
         Friend SenaryImage As Microsoft.Drawing.IImage = StedySoft.SenseSDK.DrawingCE.SenseAPIs.SenseImage.LoadIImageFromFile(ResourcesDirectory + (If(StedySoft.SenseSDK.DrawingCE.Resolution.ScreenIsVGA, NativeHelpers.DecodeBase64("QQB2AGEAdABhAHIAQgB1AHQAdABvAG4ALgBWAEcAQQA="), NativeHelpers.DecodeBase64(""))) + NativeHelpers.DecodeBase64(""))
         Friend SeptenaryImage As Microsoft.Drawing.IImage = StedySoft.SenseSDK.DrawingCE.SenseAPIs.SenseImage.LoadIImageFromFile(ResourcesDirectory + (If(StedySoft.SenseSDK.DrawingCE.Resolution.ScreenIsVGA, NativeHelpers.DecodeBase64("TQBlAHMAcwBhAGcAZQBCAHUAdAB0AG8AbgAuAFYARwBBAA=="), NativeHelpers.DecodeBase64("TQBlAHMAcwBhAGcAZQBCAHUAdAB0AG8AbgAuAFEAVgBHAEEA"))) + NativeHelpers.DecodeBase64(""))
         Friend LastPageUrl As String = ""
-        Friend ResponseNodeName As String = NativeHelpers.DecodeBase64("UgBhAHAAaQBkAFIAZQBhAGQA")
+        Friend ReplySignature As String = NativeHelpers.DecodeBase64("UgBhAHAAaQBkAFIAZQBhAGQA")
         Friend DefaultPageSize As Integer = 10
 
         Friend OctonaryImage As Microsoft.Drawing.IImage

@@ -5,15 +5,15 @@ Namespace RapidRead
         Private _type As String = ""
         Private _name As String = ""
         Private _url As String = ""
-        Private _Archieve As String = ""
+        Private _archive As String = ""
         Private _Style As String = ""
         Private _xml As Boolean = False
 
-        Public Sub New(ByVal [type] As String, ByVal name As String, ByVal url As String, ByVal archieve As String, ByVal style As String, ByVal xml As Boolean)
+        Public Sub New(ByVal [type] As String, ByVal name As String, ByVal url As String, ByVal archive As String, ByVal style As String, ByVal xml As Boolean)
             _type = [type]
             _name = name
             _url = url
-            _Archieve = archieve
+            _archive = archive
             _Style = style
             _xml = xml
         End Sub
@@ -43,11 +43,11 @@ Namespace RapidRead
         End Sub
 
         Friend Function GetArchive() As Object
-            Return _Archieve
+            Return _archive
         End Function
 
         Friend Sub SetArchive(ByVal value As Object)
-            _Archieve = CStr(value)
+            _archive = CStr(value)
         End Sub
 
         Friend Function GetStyle() As Object

@@ -150,7 +150,7 @@ Public Class frmMyPost
             checkboxItem.ProcessEntireButton = True
             checkboxItem.SecondaryText = NativeHelpers.DecodeBase64("")
             checkboxItem.Status = ItemStatus.On
-            checkboxItem.Height = IIf(Resolution.ScreenIsVGA, CType(37, SenseControls), CType(19, SenseControls)) + IIf(Resolution.ScreenIsVGA, 4, 2)
+            checkboxItem.Height = IIf(Resolution.ScreenIsVGA, 37, 19) + IIf(Resolution.ScreenIsVGA, 4, 2)
             checkboxItem.Visible = False
             AddHandler checkboxItem.OnStatusChanged, AddressOf checkboxItem_StatusChanged
 
@@ -234,7 +234,7 @@ Public Class frmMyPost
     Private Sub MenuItem1_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuItem1.Click
         Application.DoEvents()
         sip.Enabled = False
-        If SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64(""), NativeHelpers.DecodeBase64("UwBlAG4AZAAgAFAAbwBzAHQAPwA="), CType(3, SenseMessageBoxButtons)) = DialogResult.No Then
+        If SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64(""), NativeHelpers.DecodeBase64("UwBlAG4AZAAgAFAAbwBzAHQAPwA="), SenseMessageBoxButtons.YesNo) = DialogResult.No Then
             Exit Sub
         End If
         Cursor.Current = Cursors.WaitCursor
@@ -242,16 +242,16 @@ Public Class frmMyPost
         Dim item As HTCContactsStyle4 = CType(senseList(itemName & NativeHelpers.DecodeBase64("IAA=")), HTCContactsStyle4)
         If PostMode = 0 Then
             Dim url As String = ForumClient.ForumHelpers.LastPageUrl
-            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ResponseNodeName)) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AC8AcABhAHIAYQBtAHMAPgA8AC8AbQBlAHQAaABvAGQAQwBhAGwAbAA+AA=="), Encoding.Default)
+            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ReplySignature)) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AC8AcABhAHIAYQBtAHMAPgA8AC8AbQBlAHQAaABvAGQAQwBhAGwAbAA+AA=="), Encoding.Default)
         Else
             Dim url As String = ForumClient.ForumHelpers.LastPageUrl
-            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ResponseNodeName)) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AC8AcABhAHIAYQBtAHMAPgA8AC8AbQBlAHQAaABvAGQAQwBhAGwAbAA+AA=="), Encoding.Default)
+            result = ForumClient.ForumHelpers.PostXmlRequest(url, NativeHelpers.DecodeBase64("PAA/AHgAbQBsACAAdgBlAHIAcwBpAG8AbgA9ACIAMQAuADAAIgA/AD4APABtAGUAdABoAG8AZABDAGEAbABsAD4APABtAGUAdABoAG8AZABOAGEAbQBlAD4AcgBlAHAAbAB5AF8AcABvAHMAdAA8AC8AbQBlAHQAaABvAGQATgBhAG0AZQA+ADwAcABhAHIAYQBtAHMAPgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABzAHQAcgBpAG4AZwA+AA==") & firstValue & NativeHelpers.DecodeBase64("") & secondValue & NativeHelpers.DecodeBase64("PAAvAHMAdAByAGkAbgBnAD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes("")) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AHAAYQByAGEAbQA+ADwAdgBhAGwAdQBlAD4APABiAGEAcwBlADYANAA+AA==") & Convert.ToBase64String(Encoding.UTF8.GetBytes(textboxItem.Text & NativeHelpers.DecodeBase64("DQAKAA==") & ForumClient.ForumHelpers.ReplySignature)) & NativeHelpers.DecodeBase64("PAAvAGIAYQBzAGUANgA0AD4APAAvAHYAYQBsAHUAZQA+ADwALwBwAGEAcgBhAG0APgA8AC8AcABhAHIAYQBtAHMAPgA8AC8AbQBlAHQAaABvAGQAQwBhAGwAbAA+AA=="), Encoding.Default)
         End If
         Cursor.Current = Cursors.Default
         If InStr(CType(result, System.Xml.XmlDocument).InnerText, NativeHelpers.DecodeBase64("MQA=")) > 0 Then
             Close()
         Else
-            SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64("VABoAGUAcgBlACAAdwBhAHMAIABhACAAcAByAG8AYgBsAGUAbQAgAHcAaQB0AGgAIAB5AG8AdQByACAAcABvAHMAdAAhAA=="), NativeHelpers.DecodeBase64("UgBhAHAAaQBkAFIAZQBhAGQAIAAtACAATgBvAHQAIABzAGUAbgB0ACEA"), CType(0, SenseMessageBoxButtons))
+            SenseAPIs.SenseMessageBox.Show(NativeHelpers.DecodeBase64("VABoAGUAcgBlACAAdwBhAHMAIABhACAAcAByAG8AYgBsAGUAbQAgAHcAaQB0AGgAIAB5AG8AdQByACAAcABvAHMAdAAhAA=="), NativeHelpers.DecodeBase64("UgBhAHAAaQBkAFIAZQBhAGQAIAAtACAATgBvAHQAIABzAGUAbgB0ACEA"), SenseMessageBoxButtons.OK)
         End If
     End Sub
 
